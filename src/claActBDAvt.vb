@@ -79,30 +79,32 @@ Public Class claActBDAvt
         End If
 
         Leer_TablaVersion()
-        If Mid(strVector, 1, 1) <> "2" Then
-            ' CREATE VIEW fails if the view already exists, so it is dropped first. On a database
-            ' without the view, the DROP fails, and that failure only sets bolError, which the
-            ' next call resets.
-            strVersion = "DROP VIEW vwVtaMeaLoc"
-            Actualiza_BDAvt()
-            ' aNom is a constant one-character string holding a double quote, built from Chr(34)
-            ' inside the single-quoted SQL literal.
-            strVersion = "CREATE VIEW vwVtaMeaLoc AS " _
-                & "SELECT aMea AS aCve, '" & Chr(34) & "' AS aNom, " _
-                & "COUNT(aCta) AS aPlu, " _
-                & "SUM(aCan) AS aCan, " _
-                & "SUM(aImp) AS aImp, " _
-                & "0.0000 AS aAju, " _
-                & "0.0000 AS aTot, " _
-                & "0.0000 AS aPor, " _
-                & "0.0000 AS aPaj, " _
-                & "aLoc " _
-                & "FROM vwPlus18 " _
-                & "GROUP BY aMea, aLoc "
-            Actualiza_BDAvt()
-            Mid(strVector, 2, 1) = "1"
-            strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
-            Actualiza_BDAvt()
+        If bolError = False Then
+            If Mid(strVector, 2, 1) <> "1" Then
+                ' CREATE VIEW fails if the view already exists, so it is dropped first. On a database
+                ' without the view, the DROP fails, and that failure only sets bolError, which the
+                ' next call resets.
+                strVersion = "DROP VIEW vwVtaMeaLoc"
+                Actualiza_BDAvt()
+                ' aNom is a constant one-character string holding a double quote, built from Chr(34)
+                ' inside the single-quoted SQL literal.
+                strVersion = "CREATE VIEW vwVtaMeaLoc AS " _
+                    & "SELECT aMea AS aCve, '" & Chr(34) & "' AS aNom, " _
+                    & "COUNT(aCta) AS aPlu, " _
+                    & "SUM(aCan) AS aCan, " _
+                    & "SUM(aImp) AS aImp, " _
+                    & "0.0000 AS aAju, " _
+                    & "0.0000 AS aTot, " _
+                    & "0.0000 AS aPor, " _
+                    & "0.0000 AS aPaj, " _
+                    & "aLoc " _
+                    & "FROM vwPlus18 " _
+                    & "GROUP BY aMea, aLoc "
+                Actualiza_BDAvt()
+                Mid(strVector, 2, 1) = "1"
+                strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
+                Actualiza_BDAvt()
+            End If
         End If
 
         Leer_TablaVersion()
