@@ -15,7 +15,7 @@ Public Module modEjemplo
             End Try
             Console.WriteLine(New claActBDAvt().AutVerAvt(strCnn))
             cnnBD.Open()
-            Console.WriteLine(New SqlCommand("SELECT AvtVersion_Vector FROM AvtVersion", cnnBD).ExecuteScalar().Trim())
+            Console.WriteLine(New SqlCommand("SELECT AvtVersion_Vector FROM AvtVersion", cnnBD).ExecuteScalar().ToString().Trim())
         End Using
     End Sub
 
