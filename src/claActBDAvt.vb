@@ -55,7 +55,8 @@ Public Class claActBDAvt
 
     ''' <summary>
     ''' Each step re-reads the vector, tests its own position, runs its DDL, then writes the vector
-    ''' back. If a run stops partway, the next run resumes at the first unflagged step.
+    ''' back, with its flag set only if its last statement succeeded. If a run stops partway, or a
+    ''' step fails, the next run resumes at the first unflagged step.
     ''' </summary>
     Sub Verifica_Version()
         ' If this read fails, bolError is True and the guarded steps below are skipped until a
@@ -70,7 +71,7 @@ Public Class claActBDAvt
                 ' The Mid statement overwrites one character in place and never lengthens the
                 ' string. The stored vector must therefore already be at least 21 characters long
                 ' with non-blank placeholders, because the read trims trailing spaces.
-                Mid(strVector, 1, 1) = "1"
+                If bolError = False Then Mid(strVector, 1, 1) = "1"
                 ' There is no WHERE clause, so every row of AvtVersion gets the vector. The read
                 ' only looks at the first row, so the table is treated as one row.
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
@@ -101,7 +102,7 @@ Public Class claActBDAvt
                     & "FROM vwPlus18 " _
                     & "GROUP BY aMea, aLoc "
                 Actualiza_BDAvt()
-                Mid(strVector, 2, 1) = "1"
+                If bolError = False Then Mid(strVector, 2, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -143,7 +144,7 @@ Public Class claActBDAvt
                     & "AvtLoc_CC AS aCC " _
                     & "FROM AvtLoc"
                 Actualiza_BDAvt()
-                Mid(strVector, 3, 1) = "1"
+                If bolError = False Then Mid(strVector, 3, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -202,7 +203,7 @@ Public Class claActBDAvt
                     & "LEFT OUTER JOIN AvtEmp " _
                     & "ON AvtCta.AvtCta_Mea = AvtEmp.AvtEmp_Cve "
                 Actualiza_BDAvt()
-                Mid(strVector, 4, 1) = "1"
+                If bolError = False Then Mid(strVector, 4, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -215,7 +216,7 @@ Public Class claActBDAvt
                     & "AvtEmpX_Cve char(4) NOT NULL, " _
                     & "PRIMARY KEY (AvtEmpX_Cve))"
                 Actualiza_BDAvt()
-                Mid(strVector, 5, 1) = "1"
+                If bolError = False Then Mid(strVector, 5, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -274,7 +275,7 @@ Public Class claActBDAvt
                     & "FROM AvtVod " _
                     & "GROUP BY AvtVod_Plu, AvtVod_Rcd, AvtVod_Ptr, AvtVod_Loc, AvtVod_Spl"
                 Actualiza_BDAvt()
-                Mid(strVector, 6, 1) = "1"
+                If bolError = False Then Mid(strVector, 6, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -284,7 +285,7 @@ Public Class claActBDAvt
         If bolError = False Then
             If Mid(strVector, 7, 1) <> "1" Then
                 ' AvtSpl is created here without a DROP. If it already exists, the CREATE fails
-                ' and the step still goes on to create vwSpl and write its flag.
+                ' and the step still goes on to create vwSpl, which decides its flag.
                 strVersion = "CREATE TABLE AvtSpl (" _
                     & "AvtSpl_Plu char(5), " _
                     & "AvtSpl_Hor char(4), " _
@@ -339,7 +340,7 @@ Public Class claActBDAvt
                     & "AvtSpl_Spl as aSpl " _
                     & "FROM AvtSpl"
                 Actualiza_BDAvt()
-                Mid(strVector, 7, 1) = "1"
+                If bolError = False Then Mid(strVector, 7, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -399,7 +400,7 @@ Public Class claActBDAvt
                     & "LEFT OUTER JOIN AvtEmp " _
                     & "ON AvtCta.AvtCta_Mea = AvtEmp.AvtEmp_Cve"
                 Actualiza_BDAvt()
-                Mid(strVector, 8, 1) = "1"
+                If bolError = False Then Mid(strVector, 8, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -413,7 +414,7 @@ Public Class claActBDAvt
                     & "AvtOr1_Lin char(126), " _
                     & "PRIMARY KEY (AvtOr1_Rcd))"
                 Actualiza_BDAvt()
-                Mid(strVector, 9, 1) = "1"
+                If bolError = False Then Mid(strVector, 9, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -428,7 +429,7 @@ Public Class claActBDAvt
                 Actualiza_BDAvt()
                 strVersion = "ALTER TABLE AvtLoc ADD AvtLoc_CC3 char(100)"
                 Actualiza_BDAvt()
-                Mid(strVector, 10, 1) = "1"
+                If bolError = False Then Mid(strVector, 10, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -491,7 +492,7 @@ Public Class claActBDAvt
                 ' Seeding has to follow the CREATE TABLE AvtMoc above. Its inserts use a separate
                 ' connection and report nothing back into bolError.
                 Alta_Motivos()
-                Mid(strVector, 11, 1) = "1"
+                If bolError = False Then Mid(strVector, 11, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " _
                     & PreparaStr(strVector)
                 Actualiza_BDAvt()
@@ -520,7 +521,7 @@ Public Class claActBDAvt
                     & "AvtAn9_Cua AS aCua " _
                     & "FROM AvtAn9"
                 Actualiza_BDAvt()
-                Mid(strVector, 12, 1) = "1"
+                If bolError = False Then Mid(strVector, 12, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " _
                     & PreparaStr(strVector)
                 Actualiza_BDAvt()
@@ -575,7 +576,7 @@ Public Class claActBDAvt
                     & "FROM AvtCms " _
                     & "GROUP BY AvtCms_Plu2, AvtCms_Nom2c, AvtCms_Nom2l"
                 Actualiza_BDAvt()
-                Mid(strVector, 13, 1) = "1"
+                If bolError = False Then Mid(strVector, 13, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " _
                     & PreparaStr(strVector)
                 Actualiza_BDAvt()
@@ -639,7 +640,7 @@ Public Class claActBDAvt
                     & "FROM AvtCmsMro " _
                     & "GROUP BY AvtCmsMro_Plu2, AvtCmsMro_Nom2c, AvtCmsMro_Nom2l"
                 Actualiza_BDAvt()
-                Mid(strVector, 14, 1) = "1"
+                If bolError = False Then Mid(strVector, 14, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " _
                     & PreparaStr(strVector)
                 Actualiza_BDAvt()
@@ -702,7 +703,7 @@ Public Class claActBDAvt
                     & "LEFT OUTER JOIN AvtEmp " _
                     & "ON AvtCta.AvtCta_Mea = AvtEmp.AvtEmp_Cve"
                 Actualiza_BDAvt()
-                Mid(strVector, 15, 1) = "1"
+                If bolError = False Then Mid(strVector, 15, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -735,7 +736,7 @@ Public Class claActBDAvt
                     & "AvtLocPos_Des AS aDes " _
                     & "FROM AvtLocPos"
                 Actualiza_BDAvt()
-                Mid(strVector, 16, 1) = "1"
+                If bolError = False Then Mid(strVector, 16, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -754,7 +755,7 @@ Public Class claActBDAvt
                 Actualiza_BDAvt()
                 strVersion = "ALTER TABLE AvtCli ALTER COLUMN AvtCli_Ciu char(80)"
                 Actualiza_BDAvt()
-                Mid(strVector, 17, 1) = "1"
+                If bolError = False Then Mid(strVector, 17, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -767,7 +768,7 @@ Public Class claActBDAvt
                 ' characters.
                 strVersion = "ALTER TABLE AvtOr1 ALTER COLUMN AvtOr1_Lin char(150)"
                 Actualiza_BDAvt()
-                Mid(strVector, 18, 1) = "1"
+                If bolError = False Then Mid(strVector, 18, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -778,7 +779,7 @@ Public Class claActBDAvt
             If Mid(strVector, 19, 1) <> "1" Then
                 strVersion = "ALTER TABLE AvtPrm ADD AvtPrm_Sku char(40)"
                 Actualiza_BDAvt()
-                Mid(strVector, 19, 1) = "1"
+                If bolError = False Then Mid(strVector, 19, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -820,7 +821,7 @@ Public Class claActBDAvt
                     & "AvtSa0_Loc AS aLoc " _
                     & "FROM AvtSa0"
                 Actualiza_BDAvt()
-                Mid(strVector, 20, 1) = "1"
+                If bolError = False Then Mid(strVector, 20, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -869,7 +870,7 @@ Public Class claActBDAvt
                     & "FROM vwVtaTotLoc " _
                     & "GROUP BY aLoc, aNom"
                 Actualiza_BDAvt()
-                Mid(strVector, 21, 1) = "1"
+                If bolError = False Then Mid(strVector, 21, 1) = "1"
                 strVersion = "UPDATE AvtVersion SET AvtVersion_Vector = " & PreparaStr(strVector)
                 Actualiza_BDAvt()
             End If
@@ -951,7 +952,7 @@ Public Class claActBDAvt
             dapVersion.InsertCommand = New SqlCommand(strVersion, cnnBDAvt)
             cmdVersion.ExecuteNonQuery()
             ' Because this reset happens on every success, an earlier failed statement in the same
-            ' step does not survive to the flag UPDATE's result.
+            ' step does not survive, and only the step's last statement decides its flag.
             bolError = False
             Exit Sub
         Catch ex As Exception

@@ -57,6 +57,9 @@ Public Class TestActBDAvt
     Sub J3_ResumesAfterTheLastFlaggedStep()
         Dim strCnn As String = Nueva_BD()
         Ejecutar(strCnn, "UPDATE AvtVersion SET AvtVersion_Vector = @p0", "1111111111" & New String("0"c, 11))
+        ' What steps 6 and 9 made and steps 11 and 18 build on.
+        Ejecutar(strCnn, "ALTER TABLE AvtVod ADD AvtVod_Spl char(1)")
+        Ejecutar(strCnn, "CREATE TABLE AvtOr1 (AvtOr1_Rcd char(5) NOT NULL, AvtOr1_Lin char(126))")
         Assert.Equal("False", New claActBDAvt().AutVerAvt(strCnn))
         Assert.Equal(strTodos, Ejecutar(strCnn, "SELECT AvtVersion_Vector FROM AvtVersion"))
         Assert.Equal("9", Ejecutar(strCnn, "SELECT COUNT(*) FROM AvtMoc"))
@@ -73,5 +76,10 @@ Public Class TestActBDAvt
         Assert.Equal("True", New claActBDAvt().AutVerAvt(strCnn))
         Ejecutar(strCnn, "DROP TABLE AvtVersion")
         Assert.Equal("True", New claActBDAvt().AutVerAvt(strCnn))
+        ' Steps 1 to 10 flagged but never run: step 11's vwVod and step 18's ALTER fail, so neither is flagged.
+        strCnn = Nueva_BD()
+        Ejecutar(strCnn, "UPDATE AvtVersion SET AvtVersion_Vector = @p0", "1111111111" & New String("0"c, 11))
+        Assert.Equal("True", New claActBDAvt().AutVerAvt(strCnn))
+        Assert.Equal("111111111101111110111", Ejecutar(strCnn, "SELECT AvtVersion_Vector FROM AvtVersion"))
     End Sub
 End Class
