@@ -28,7 +28,7 @@ Public Class TestActBDAvt
     End Function
 
     <Fact>
-    Sub J1_UpgradesABaseDatabase()
+    Sub UpgradesABaseDatabase()
         Dim strCnn As String = Nueva_BD()
         Assert.Equal("False", New claActBDAvt().AutVerAvt(strCnn))
         Assert.Equal(strTodos, Ejecutar(strCnn, "SELECT AvtVersion_Vector FROM AvtVersion"))
@@ -43,7 +43,7 @@ Public Class TestActBDAvt
     End Sub
 
     <Fact>
-    Sub J2_SecondRunSkipsFlaggedSteps()
+    Sub SecondRunSkipsFlaggedSteps()
         Dim strCnn As String = Nueva_BD()
         Call New claActBDAvt().AutVerAvt(strCnn)
         Ejecutar(strCnn, "DROP VIEW vwVtaMeaLoc")
@@ -54,7 +54,7 @@ Public Class TestActBDAvt
     End Sub
 
     <Fact>
-    Sub J3_ResumesAfterTheLastFlaggedStep()
+    Sub ResumesAfterTheLastFlaggedStep()
         Dim strCnn As String = Nueva_BD()
         Ejecutar(strCnn, "UPDATE AvtVersion SET AvtVersion_Vector = @p0", "1111111111" & New String("0"c, 11))
         ' What steps 6 and 9 made and steps 11 and 18 build on.
@@ -68,7 +68,7 @@ Public Class TestActBDAvt
     End Sub
 
     <Fact>
-    Sub J4_ReportsAVectorItCannotConfirm()
+    Sub ReportsAVectorItCannotConfirm()
         Dim strCnn As String = Nueva_BD()
         Ejecutar(strCnn, "UPDATE AvtVersion SET AvtVersion_Vector = @p0", strTodos & "1")
         Assert.Equal("True", New claActBDAvt().AutVerAvt(strCnn))
