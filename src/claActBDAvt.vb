@@ -1030,34 +1030,34 @@ Public Class claActBDAvt
 
     Private Sub Calcular_CodBarra()
         Dim str1 As String = "000"
-        Dim str2 As String = "007895"
+        Dim strFolio As String = "007895"
         Dim str3 As String = "100914"
         Dim intD1 As Integer
-        Dim strD2 As String
+        Dim strSuma As String
+        Dim intD2 As Integer
         Dim intD3 As Integer
         Dim intD4 As Integer
-        Dim intD5 As Integer
         Dim strD1 As String
-        Dim strD2a As String
+        Dim strD2 As String
         Dim strD3 As String
         Dim strD4 As String
-        Dim strD5 As String
+        Dim strCodBarra As String
         Dim strDig As String = ""
-        While str2 <> "999999"
-            str2 = InputBox("Folio")
-            strD5 = str1 & str2 & str3
-            strD1 = Mid(str2, 6, 1)
-            strD2a = Mid(str2, 5, 1)
-            strD3 = Mid(str2, 4, 1)
-            strD4 = Mid(str2, 3, 1)
+        While strFolio <> "999999"
+            strFolio = InputBox("Folio")
+            strCodBarra = str1 & strFolio & str3
+            strD1 = Mid(strFolio, 6, 1)
+            strD2 = Mid(strFolio, 5, 1)
+            strD3 = Mid(strFolio, 4, 1)
+            strD4 = Mid(strFolio, 3, 1)
             intD1 = CInt(strD1)
-            intD3 = CInt(strD2a)
-            intD4 = CInt(strD3)
-            intD5 = CInt(strD4)
+            intD2 = CInt(strD2)
+            intD3 = CInt(strD3)
+            intD4 = CInt(strD4)
 
-            strD2 = 2 * intD1 + 1 + (4 * intD3 + 3) + (8 * intD4 + 5) * (16 * intD5 + 9)
-            strDig = strD2.ToString.Trim
-            strD5 = strD5 = strD5 & strDig
+            strSuma = 2 * intD1 + 1 + (4 * intD2 + 3) + (8 * intD3 + 5) * (16 * intD4 + 9)
+            strDig = strSuma.Trim
+            strCodBarra = strCodBarra = strCodBarra & strDig
         End While
     End Sub
     ''' <summary>
