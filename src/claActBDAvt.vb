@@ -1024,7 +1024,6 @@ Public Class claActBDAvt
             cmdDatos = New SqlCommand(strDatos, cnnBDAvtMoc)
             cmdDatos.ExecuteNonQuery()
         Catch ex As Exception
-        Finally
         End Try
     End Sub
 
